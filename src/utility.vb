@@ -1,5 +1,5 @@
 Module Utility
-    Public Sub Raise(ByVal [event] As [Delegate], data As Object())
+    Public Sub Raise(ByVal [event] As [Delegate], ParamArray data As Object())
         If [event] Is Nothing Then
             Return
         End If
