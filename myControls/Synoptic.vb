@@ -8,7 +8,7 @@ Public Class Synoptic
 
     Private ReadOnly LampOn As Color = Color.FromArgb(242, 146, 33)
     Private ReadOnly LampOff As Color = Color.Gainsboro
-    Private ReadOnly Table As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .Padding = New Padding(12)}
+    Private ReadOnly Table As New TableLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True, .ColumnCount = 2, .Padding = New Padding(12)}
     Private ReadOnly Inputs(7) As Label
     Private ReadOnly Relays(3) As Label
     Private ReadOnly Captions(8) As Label
@@ -16,25 +16,23 @@ Public Class Synoptic
         lblSignal As Label = Reading(), lblAnalog1 As Label = Reading(), lblAnalog2 As Label = Reading(),
         lblCredit As Label = Reading(), lblOperator As Label = Reading()
     Private ReadOnly Symbols As Label() = {Symbol("SIM"), Symbol("ALERT"), Symbol("SMS"), Symbol("WAIT")}
-    Private Signal As New ProgressBar With {.Maximum = 31, .Width = 120, .Height = 14}
+    Private Signal As New ProgressBar With {.Maximum = 31, .Width = 120, .Height = 14, .Margin = New Padding(3, 10, 3, 3)}
 
     Public Sub New()
         BackColor = Color.White
         For i As Integer = 0 To Captions.Length - 1
-            Captions(i) = New Label With {.AutoSize = True, .Font = New Font(Font, FontStyle.Bold), .Margin = New Padding(3, 12, 3, 3)}
+            Captions(i) = New Label With {.AutoSize = True, .Font = New Font(Font, FontStyle.Bold), .Margin = New Padding(3, 10, 12, 3)}
         Next
         AddRow(Captions(0), lblVersion)
         AddRow(Captions(1), lblDateTime)
-        AddRow(Captions(2))
         For i As Integer = 0 To 7
             Inputs(i) = Lamp("IN" & (i + 1))
-            Table.Controls.Add(Inputs(i))
         Next
-        AddRow(Captions(3))
         For i As Integer = 0 To 3
             Relays(i) = Lamp("REL" & (i + 1))
-            Table.Controls.Add(Relays(i))
         Next
+        AddRow(Captions(2), Inputs)
+        AddRow(Captions(3), Relays)
         AddRow(Captions(4), Symbols(0), Symbols(1), Symbols(2), Symbols(3))
         AddRow(Captions(5), lblService, Signal, lblSignal)
         AddRow(Captions(6), lblAnalog1, lblAnalog2)
@@ -47,18 +45,18 @@ Public Class Synoptic
     End Sub
 
     Private Sub AddRow(caption As Label, ParamArray cells As Control())
-        If Table.Controls.Count > 0 Then Table.SetFlowBreak(Table.Controls(Table.Controls.Count - 1), True)
+        Dim row As New FlowLayoutPanel With {.AutoSize = True, .Margin = New Padding(0)}
+        row.Controls.AddRange(cells)
         Table.Controls.Add(caption)
-        Table.SetFlowBreak(caption, True)
-        Table.Controls.AddRange(cells)
+        Table.Controls.Add(row)
     End Sub
 
     Private Shared Function Reading() As Label
-        Return New Label With {.AutoSize = True, .Font = New Font("Segoe UI", 11.25!), .ForeColor = Color.DimGray}
+        Return New Label With {.AutoSize = True, .Font = New Font("Segoe UI", 11.25!), .ForeColor = Color.DimGray, .Margin = New Padding(3, 6, 12, 3)}
     End Function
 
     Private Function Lamp(text As String) As Label
-        Return New Label With {.Text = text, .Size = New Size(56, 28), .TextAlign = ContentAlignment.MiddleCenter, .BorderStyle = BorderStyle.FixedSingle, .BackColor = LampOff}
+        Return New Label With {.Text = text, .Size = New Size(48, 24), .TextAlign = ContentAlignment.MiddleCenter, .BorderStyle = BorderStyle.FixedSingle, .BackColor = LampOff}
     End Function
 
     Private Function Symbol(text As String) As Label

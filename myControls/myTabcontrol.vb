@@ -46,10 +46,10 @@ Public Class myTabcontrol
         Dim selected As Boolean = e.Index = SelectedIndex
         Dim images As Image() = {Image01, Image02, Image03, Image04, Image05, Image06, Image07, Image08, Image09, Image10, Image11}
 
-        ' The strip behind the tabs is filled before the first tab is drawn.
-        If e.Index = 0 Then
+        ' The strip below the last tab is filled with the items' back colour.
+        If e.Index = TabCount - 1 Then
             Using strip As New SolidBrush(ItemsBackColor)
-                g.FillRectangle(strip, New Rectangle(0, 0, bounds.Right + 2, Height))
+                g.FillRectangle(strip, New Rectangle(0, bounds.Bottom, bounds.Right + 2, Height - bounds.Bottom))
             End Using
         End If
         Using blend As New LinearGradientBrush(bounds, If(selected, SelectedItemBlendColour1, ItemBlendColour2),

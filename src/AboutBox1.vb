@@ -1,5 +1,5 @@
 ''' <summary>
-''' Shows the program's name, version, copyright, company and description from
+''' Shows the program's name, version and description from
 ''' My.Application.Info.
 ''' </summary>
 Public Class AboutBox1
@@ -16,10 +16,10 @@ Public Class AboutBox1
         Me.MinimizeBox = False
         Me.ShowInTaskbar = False
         Me.StartPosition = FormStartPosition.CenterParent
-        Me.ClientSize = New Size(396, 200)
+        Me.ClientSize = New Size(396, 160)
         Me.AcceptButton = OKButton
-        For Each line As String In {info.ProductName, String.Format("Version {0}", info.Version.ToString), info.Copyright, info.CompanyName, info.Description}
-            table.Controls.Add(New Label With {.Text = line, .AutoSize = True, .Margin = New Padding(3, 6, 3, 0)})
+        For Each line As String In {info.ProductName, String.Format("Version {0}", info.Version.ToString), info.Description}
+            table.Controls.Add(New Label With {.Text = line, .AutoSize = True, .MaximumSize = New Size(370, 0), .Margin = New Padding(3, 6, 3, 0)})
         Next
         table.Controls.Add(OKButton)
         Me.Controls.Add(table)
