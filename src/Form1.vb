@@ -14,11 +14,8 @@ Public Class Form1
         SMSB482
     End Enum
 
-    ''' <summary>
-    ''' The silent argument is accepted but not consulted here.
-    ''' </summary>
     Private Async Sub soft_upd(ByVal silent As Boolean)
-        If Await software_update.CheckForUpdates(False) Then
+        If Await software_update.CheckForUpdates(silent) Then
             ' After a successful download the form closes and End stops the process at once. If
             ' the update was found but not downloaded, Butler is recreated and restarted.
             If Await software_update.Download Then

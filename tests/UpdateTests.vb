@@ -1,0 +1,85 @@
+''' <summary>
+''' The update checks against the update-server stand-in's files, served from a copy whose
+''' versions a test sets, on 127.0.0.1:80 (vendor.example and update.vendor.example point there).
+''' </summary>
+Public Class UpdateTests
+    Implements IDisposable
+
+    Private ReadOnly Root As String = IO.Path.Combine(IO.Path.GetTempPath(), "smsb-update-server")
+    Private Server As Diagnostics.Process
+
+    Private Sub Serve(softwareVersion As String)
+        My.Computer.FileSystem.CopyDirectory(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "update-server"), Root, True)
+        Dim xml As String = IO.Path.Combine(Root, "software", "smsbxx2-v3", "update.xml")
+        IO.File.WriteAllText(xml, IO.File.ReadAllText(xml).Replace("1.0.0.0", softwareVersion))
+        Server = Diagnostics.Process.Start(New ProcessStartInfo("python3", "-m http.server 80 --bind 127.0.0.1 --directory " & Root) With {.UseShellExecute = False, .RedirectStandardError = True})
+        Assert.True(PumpUntil(Function() My.Computer.Network.IsAvailable AndAlso Reachable(), 10), "update server did not start")
+    End Sub
+
+    Private Shared Function Reachable() As Boolean
+        Try
+            Using client As New Net.Sockets.TcpClient("127.0.0.1", 80)
+                Return True
+            End Using
+        Catch ex As Net.Sockets.SocketException
+            Return False
+        End Try
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Server IsNot Nothing AndAlso Not Server.HasExited Then
+            Server.Kill()
+            Server.WaitForExit()
+        End If
+        If IO.Directory.Exists(Root) Then IO.Directory.Delete(Root, True)
+    End Sub
+
+    ''' <summary>
+    ''' Waits for the program's message box with the button, presses it and returns the box's
+    ''' caption; Nothing if no such box came before the task ended.
+    ''' </summary>
+    Private Shared Function Answer(task As Task, button As String) As String
+        Dim box As Form = Nothing
+        PumpUntil(Function()
+                      box = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Controls.OfType(Of Button).Any(Function(b) b.Text = button))
+                      Return box IsNot Nothing OrElse task.IsCompleted
+                  End Function, 30)
+        If box Is Nothing Then Return Nothing
+        Dim caption As String = box.Text
+        box.Invoke(Sub() box.Controls.OfType(Of Button).First(Function(b) b.Text = button).PerformClick())
+        Return caption
+    End Function
+
+    <Fact>
+    Public Sub SoftwareCheck_SameVersion_SaysUpToDate()
+        Serve(My.Application.Info.Version.ToString)
+        Dim check = software_update.CheckForUpdates(False)
+        Assert.Equal("Software update", Answer(check, "OK"))
+        Assert.False(check.Result)
+    End Sub
+
+    <Fact>
+    Public Sub SoftwareCheck_HigherVersion_OffersAndDownloadsInstaller()
+        Serve("99.0.0.0")
+        Dim check = software_update.CheckForUpdates(True)
+        Assert.Equal("Software update", Answer(check, "Yes"))
+        Assert.True(check.Result)
+        Dim installer As String = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, "SMSBxx2-V3_Series_installer.exe")
+        If IO.File.Exists(installer) Then IO.File.Delete(installer)
+        Assert.True(software_update.Download().Result)
+        Assert.True(IO.File.Exists(installer))
+    End Sub
+
+    <Fact>
+    Public Sub FirmwareCheck_OffersOnlyHigherVersion()
+        Serve(My.Application.Info.Version.ToString)
+        Dim unit As New Global.SMSBxx2.SMSBxx2 With {.Revision = 202}
+        Dim check = firmware_update.CheckForUpdates(unit)
+        Assert.Equal("Firmware update", Answer(check, "No"))
+        Assert.False(check.Result)
+        unit.Revision = 203
+        check = firmware_update.CheckForUpdates(unit)
+        Assert.Null(Answer(check, "No"))
+        Assert.False(check.Result)
+    End Sub
+End Class
