@@ -114,7 +114,7 @@ Public Class SMSBxx2
             sysdata = data
             DateTime = New DateTime()
             Try
-                DateTime = New DateTime(data(0), data(1), data(2), data(4), data(5), data(6))
+                DateTime = New DateTime(2000 + data(0), data(1), data(2), data(4), data(5), data(6))
                 DigitalInputsStatus = data(7)
                 RelaysStatus = data(8)
                 SimStatus = data(9)
