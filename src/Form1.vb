@@ -718,11 +718,9 @@ Public Class Form1
     End Sub
 
     Private Sub ToolStripButton8_Click(sender As Object, e As EventArgs) Handles ToolStripButton8.Click
-        ' The bootloader command is sent while the link is still open. The link is then closed and
-        ' released before FlashOffline runs.
+        ' The bootloader command is sent while the link is open. The link keeps running and finds
+        ' the unit again once FlashOffline has written both parts.
         Butler.Bootloader()
-        Butler.Close()
-        Butler = Nothing
         firmware_update.FlashOffline()
     End Sub
 

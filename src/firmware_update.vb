@@ -376,12 +376,8 @@ Public Module firmware_update
                                                                  If MsgBox(str1(GetLanguage), MsgBoxStyle.YesNo + MsgBoxStyle.Information,
                                                                            str2(GetLanguage)) = MsgBoxResult.Yes Then
                                                                      smsxx2.Bootloader()
-                                                                     smsxx2.Close()
-                                                                     smsxx2 = Nothing
                                                                      If Flash(onlineUpdate) Then
                                                                          MsgBox(str4(GetLanguage), MsgBoxStyle.Information, str2(GetLanguage))
-                                                                         smsxx2 = New SMSBxx2
-                                                                         smsxx2.Start()
                                                                          Return True
                                                                      End If
                                                                  End If
@@ -392,12 +388,8 @@ Public Module firmware_update
                                                              If MsgBox(str1(GetLanguage), MsgBoxStyle.YesNo + MsgBoxStyle.Information,
                                                                        str2(GetLanguage)) = MsgBoxResult.Yes Then
                                                                  smsxx2.Bootloader()
-                                                                 smsxx2.Close()
-                                                                 smsxx2 = Nothing
                                                                  If FlashOffline() Then
                                                                      MsgBox(str4(GetLanguage), MsgBoxStyle.Information, str2(GetLanguage))
-                                                                     smsxx2 = New SMSBxx2
-                                                                     smsxx2.Start()
                                                                      Return True
                                                                  End If
                                                              End If

@@ -1,6 +1,7 @@
 ' Part of the stand-ins (see README.md). While the unit stand-in is plugged in, it announces each
 ' device it shows (the USB serial unit, or its HID bootloader) as one file of Name=Value lines in
-' a folder under the temp folder. The WMI, serial-port and flasher stand-ins read them here.
+' a folder under the temp folder. The WMI, serial-port and flasher stand-ins read them here; the
+' flasher and the unit's bootloader read firmware parts with ParseHex.
 Friend Module Devices
     Friend ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "smsb-devices")
 
@@ -29,5 +30,23 @@ Friend Module Devices
     ''' </summary>
     Friend Function Find(name As String, text As String) As Dictionary(Of String, String)
         Return Plugged().FirstOrDefault(Function(d) d.ContainsKey(name) AndAlso d(name).Contains(text))
+    End Function
+
+    ''' <summary>
+    ''' The records of an Intel HEX file (":" and hex pairs whose count and checksum agree, the
+    ''' last one the end-of-file record), or Nothing.
+    ''' </summary>
+    Friend Function ParseHex(content As String) As List(Of Byte())
+        Dim parsed As New List(Of Byte())
+        For Each record As String In content.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+            If Not record.StartsWith(":") OrElse record.Length Mod 2 = 0 OrElse record.Length < 11 Then Return Nothing
+            Dim data(record.Length \ 2 - 1) As Byte
+            For i As Integer = 0 To data.Length - 1
+                If Not Byte.TryParse(record.Substring(1 + i * 2, 2), Globalization.NumberStyles.HexNumber, Nothing, data(i)) Then Return Nothing
+            Next
+            If data(0) <> data.Length - 5 OrElse data.Sum(Function(b) CInt(b)) Mod 256 <> 0 Then Return Nothing
+            parsed.Add(data)
+        Next
+        Return If(parsed.Count > 0 AndAlso parsed.Last()(3) = 1, parsed, Nothing)
     End Function
 End Module

@@ -5,7 +5,7 @@
 ' (Devices.vb); the line settings do nothing there.
 Imports System.Net.Sockets
 
-Public Class SerialPort
+Friend Class SerialPort
     Implements IDisposable
 
     Private ReadOnly PortName As String

@@ -13,12 +13,12 @@ Public Class DeviceTests
     ''' </summary>
     Private Class UnitStandIn
         Implements IDisposable
-        Private ReadOnly Unit As Process
+        Private ReadOnly Unit As Diagnostics.Process
         Private ReadOnly Lines As New List(Of String)
 
         Sub New(ParamArray args As String())
             Dim exe = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "Unit", "bin", "Unit.exe"))
-            Unit = New Process With {.StartInfo = New ProcessStartInfo(exe, String.Join(" ", args)) With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}}
+            Unit = New Diagnostics.Process With {.StartInfo = New ProcessStartInfo(exe, String.Join(" ", args)) With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}}
             AddHandler Unit.OutputDataReceived, Sub(sender, e)
                                                     SyncLock Lines
                                                         If e.Data IsNot Nothing Then Lines.Add(e.Data)
@@ -320,6 +320,21 @@ Public Class DeviceTests
             End Sub)
     End Sub
 
+    ''' <summary>
+    ''' Flash writes the program's own two parts through the flasher; the form's link finds the
+    ''' unit again with the new firmware.
+    ''' </summary>
+    <Fact>
+    Public Sub Flash_WritesBothPartsAndTheLinkComesBack()
+        WithMainForm({"--revision", "201"},
+            Sub(unit, form)
+                Invoke(form, "ToolStripButton8_Click", form, EventArgs.Empty)
+                Assert.True(unit.WaitFor("P1 written"))
+                Assert.True(unit.WaitFor("P2 written, firmware 2.02"))
+                Assert.True(PumpUntil(Function() CType(Member(form, "Butler"), Link).Revision = 202, 20))
+            End Sub)
+    End Sub
+
     <Fact>
     Public Sub FileExit_ClosesTheLinkAndTheProgram()
         WithMainForm({},
@@ -342,7 +357,7 @@ Public Class DeviceTests
             For Each login In {New With {.Password = "wrong", .Calibrate = False, .Service = False},
                                New With {.Password = "1234", .Calibrate = True, .Service = False},
                                New With {.Password = "matrix", .Calibrate = True, .Service = True}}
-                Process.Start("xdotool", String.Format("mousemove {0} {1} keydown ctrl+shift", corner.X + 20, corner.Y + 20)).WaitForExit()
+                Diagnostics.Process.Start("xdotool", String.Format("mousemove {0} {1} keydown ctrl+shift", corner.X + 20, corner.Y + 20)).WaitForExit()
                 Assert.True(PumpUntil(Function() Control.ModifierKeys = (Keys.Control Or Keys.Shift)))
                 Dim password As String = login.Password
                 Answer("Login", Sub(box)
@@ -350,7 +365,7 @@ Public Class DeviceTests
                                     CType(box, Global.SMSBxx2.LoginForm1).OK.PerformClick()
                                 End Sub)
                 form.AboutToolStripMenuItem.PerformClick()
-                Process.Start("xdotool", "keyup ctrl+shift").WaitForExit()
+                Diagnostics.Process.Start("xdotool", "keyup ctrl+shift").WaitForExit()
                 Assert.Equal(login.Calibrate, form.ToolStripButton5.Available And form.ToolStripButton6.Available)
                 Assert.Equal(login.Service, form.ToolStripButton7.Available And form.ToolStripButton8.Available)
             Next

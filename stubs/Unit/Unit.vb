@@ -301,22 +301,4 @@ Module Unit
             Plug(If(Part = 1, 2, 0))
         End SyncLock
     End Sub
-
-    ''' <summary>
-    ''' The records of an Intel HEX file (":" and hex pairs whose count and checksum agree, the
-    ''' last one the end-of-file record), or Nothing.
-    ''' </summary>
-    Private Function ParseHex(content As String) As List(Of Byte())
-        Dim parsed As New List(Of Byte())
-        For Each record As String In content.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
-            If Not record.StartsWith(":") OrElse record.Length Mod 2 = 0 OrElse record.Length < 11 Then Return Nothing
-            Dim data(record.Length \ 2 - 1) As Byte
-            For i As Integer = 0 To data.Length - 1
-                If Not Byte.TryParse(record.Substring(1 + i * 2, 2), Globalization.NumberStyles.HexNumber, Nothing, data(i)) Then Return Nothing
-            Next
-            If data(0) <> data.Length - 5 OrElse data.Sum(Function(b) CInt(b)) Mod 256 <> 0 Then Return Nothing
-            parsed.Add(data)
-        Next
-        Return If(parsed.Count > 0 AndAlso parsed.Last()(3) = 1, parsed, Nothing)
-    End Function
 End Module

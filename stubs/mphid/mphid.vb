@@ -21,7 +21,7 @@ Module mphid
             Dim path As String = IO.Directory.GetFiles(".").FirstOrDefault(Function(f) String.Equals(IO.Path.GetFileName(f), file, StringComparison.OrdinalIgnoreCase))
             If path Is Nothing Then Throw New IO.FileNotFoundException("No file " & file)
             Dim hex As Byte() = IO.File.ReadAllBytes(path)
-            If Not IsIntelHex(Text.Encoding.ASCII.GetString(hex)) Then Throw New FormatException(file & " is not an Intel HEX file")
+            If Devices.ParseHex(Text.Encoding.ASCII.GetString(hex)) Is Nothing Then Throw New FormatException(file & " is not an Intel HEX file")
             Dim device = Devices.Find("Win32_PnPEntity.PNPDeviceID", "PID_" & pid.ToUpperInvariant())
             If device Is Nothing Then Throw New InvalidOperationException("No bootloader with product id " & pid)
             Using client As New TcpClient("127.0.0.1", CInt(device("TcpPort")))
@@ -35,23 +35,5 @@ Module mphid
             Console.Error.WriteLine(ex.Message)
             Return 2
         End Try
-    End Function
-
-    ''' <summary>
-    ''' Every line is ":" and hex pairs whose byte count and checksum agree; the last record is
-    ''' the end-of-file record.
-    ''' </summary>
-    Function IsIntelHex(content As String) As Boolean
-        Dim lines = content.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
-        If lines.Length = 0 OrElse lines.Last() <> ":00000001FF" Then Return False
-        For Each line As String In lines
-            If Not line.StartsWith(":") OrElse line.Length Mod 2 = 0 OrElse line.Length < 11 Then Return False
-            Dim data(line.Length \ 2 - 1) As Byte
-            For i As Integer = 0 To data.Length - 1
-                If Not Byte.TryParse(line.Substring(1 + i * 2, 2), Globalization.NumberStyles.HexNumber, Nothing, data(i)) Then Return False
-            Next
-            If data(0) <> data.Length - 5 OrElse data.Sum(Function(b) CInt(b)) Mod 256 <> 0 Then Return False
-        Next
-        Return True
     End Function
 End Module
