@@ -353,6 +353,7 @@ Public Module firmware_update
             xmlFile = XmlReader.Create("http://update.vendor.example/firmware/smsbxx2-v3/update.xml")
             xmlDoc = New XmlSerializer(GetType(UpdateInfo))
             info = CType(xmlDoc.Deserialize(xmlFile), UpdateInfo)
+            xmlFile.Close()
             If Not info Is Nothing Then Return True
         Catch ex As Exception
         End Try

@@ -30,6 +30,7 @@ Public Module software_update
 
             Dim xs = New XmlSerializer(GetType(UpdateInfo))
             info = CType(xs.Deserialize(reader), UpdateInfo)
+            reader.Close()
 
             If info IsNot Nothing Then Return True
         Catch ex As Exception
