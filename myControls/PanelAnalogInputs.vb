@@ -7,12 +7,11 @@
 ''' 42): the text, bytes 0 to 59.
 ''' </summary>
 Public Class PanelAnalogInputs
-    Inherits UserControl
+    Inherits SettingsPanel
 
     Private ReadOnly Settings As New SettingsBlock
     Private ReadOnly Texts(3) As SettingsBlock
     Private ReadOnly Thresholds(3) As NumericUpDown
-    Private lng As Localizations.languages
 
     Public Sub New()
         Dim grid As TableLayoutPanel = Table(4)
@@ -28,16 +27,6 @@ Public Class PanelAnalogInputs
         Controls.Add(grid)
         AutoScroll = True
     End Sub
-
-    Public Property Language As Localizations.languages
-        Get
-            Return lng
-        End Get
-        Set(value As Localizations.languages)
-            lng = value
-            Relabel(Me, value)
-        End Set
-    End Property
 
     ''' <summary>
     ''' Both models have the same two channels.

@@ -7,13 +7,12 @@
 ''' input i changes (0/1). SMS_CLOSED(i), SMS_OPEN(i) (blocks 22 to 37): the text, bytes 0 to 59.
 ''' </summary>
 Public Class PanelDigitalInputs
-    Inherits UserControl
+    Inherits SettingsPanel
 
     Private ReadOnly Settings As New SettingsBlock, Settings2 As New SettingsBlock
     Private ReadOnly Closed(7) As SettingsBlock, Opened(7) As SettingsBlock
     Private ReadOnly Delays(7) As NumericUpDown
     Private ReadOnly Rows As Control()() = New Control(7)() {}
-    Private lng As Localizations.languages
     Private modelValue As Integer
 
     Public Sub New()
@@ -32,16 +31,6 @@ Public Class PanelDigitalInputs
         AutoScroll = True
         Model = 0
     End Sub
-
-    Public Property Language As Localizations.languages
-        Get
-            Return lng
-        End Get
-        Set(value As Localizations.languages)
-            lng = value
-            Relabel(Me, value)
-        End Set
-    End Property
 
     ''' <summary>
     ''' 0 is the SMSB242, which shows inputs 1 to 4; any other model shows all 8.

@@ -6,12 +6,11 @@
 ''' OUTPUTS_CMD_ON (blocks 51, 52): the word, bytes 0 to 19.
 ''' </summary>
 Public Class PanelOutputs
-    Inherits UserControl
+    Inherits SettingsPanel
 
     Private ReadOnly Opened(3) As SettingsBlock, Closed(3) As SettingsBlock
     Private ReadOnly CommandOff As New SettingsBlock, CommandOn As New SettingsBlock
     Private ReadOnly Rows As Control()() = New Control(3)() {}
-    Private lng As Localizations.languages
     Private modelValue As Integer
 
     Public Sub New()
@@ -28,16 +27,6 @@ Public Class PanelOutputs
         AutoScroll = True
         Model = 0
     End Sub
-
-    Public Property Language As Localizations.languages
-        Get
-            Return lng
-        End Get
-        Set(value As Localizations.languages)
-            lng = value
-            Relabel(Me, value)
-        End Set
-    End Property
 
     ''' <summary>
     ''' 0 is the SMSB242, which shows relays 1 and 2; any other model shows all 4.

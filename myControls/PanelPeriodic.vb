@@ -4,10 +4,9 @@
 ''' (0 to 59).
 ''' </summary>
 Public Class PanelPeriodic
-    Inherits UserControl
+    Inherits SettingsPanel
 
     Private ReadOnly Settings As New SettingsBlock
-    Private lng As Localizations.languages
 
     Public Sub New()
         Dim grid As TableLayoutPanel = Table(3)
@@ -16,16 +15,6 @@ Public Class PanelPeriodic
         AddRow(grid, Caption("pnstr16"), Settings.Bind(Number(0, 23), 2), Settings.Bind(Number(0, 59), 3))
         Controls.Add(grid)
     End Sub
-
-    Public Property Language As Localizations.languages
-        Get
-            Return lng
-        End Get
-        Set(value As Localizations.languages)
-            lng = value
-            Relabel(Me, value)
-        End Set
-    End Property
 
     Public Function GET_SETTINGS() As Byte()
         Return Settings.Bytes

@@ -5,10 +5,9 @@
 ''' 3600). POWER_FAIL_SMS, POWER_UP_SMS (blocks 54, 55): the text, bytes 0 to 59.
 ''' </summary>
 Public Class PanelPowerfail
-    Inherits UserControl
+    Inherits SettingsPanel
 
     Private ReadOnly Settings As New SettingsBlock, FailText As New SettingsBlock, UpText As New SettingsBlock
-    Private lng As Localizations.languages
 
     Public Sub New()
         Dim grid As TableLayoutPanel = Table(2)
@@ -18,16 +17,6 @@ Public Class PanelPowerfail
         Controls.Add(grid)
         AutoScroll = True
     End Sub
-
-    Public Property Language As Localizations.languages
-        Get
-            Return lng
-        End Get
-        Set(value As Localizations.languages)
-            lng = value
-            Relabel(Me, value)
-        End Set
-    End Property
 
     Public Function GET_SETTINGS() As Byte()
         Return Settings.Bytes

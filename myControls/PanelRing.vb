@@ -7,7 +7,7 @@
 ''' 19), name (bytes 20 to 39); a slot with nothing in it is empty.
 ''' </summary>
 Public Class PanelRing
-    Inherits UserControl
+    Inherits SettingsPanel
 
     Private Const MaxUsers As Integer = 300
     Private ReadOnly Settings As New SettingsBlock
@@ -15,7 +15,6 @@ Public Class PanelRing
     Private ReadOnly Users As New DataGridView With {.Dock = DockStyle.Fill, .BackgroundColor = Color.White, .RowHeadersWidth = 24,
         .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
     Private ReadOnly Pending As New List(Of Byte())
-    Private lng As Localizations.languages
     Private modelValue As Integer
 
     Public Sub New()
@@ -44,16 +43,6 @@ Public Class PanelRing
     Private Sub LimitUsers(sender As Object, e As EventArgs)
         Users.AllowUserToAddRows = Users.Rows.Count - If(Users.AllowUserToAddRows, 1, 0) < MaxUsers
     End Sub
-
-    Public Property Language As Localizations.languages
-        Get
-            Return lng
-        End Get
-        Set(value As Localizations.languages)
-            lng = value
-            Relabel(Me, value)
-        End Set
-    End Property
 
     ''' <summary>
     ''' 0 is the SMSB242, which shows relays 1 and 2; any other model shows all 4.

@@ -5,11 +5,10 @@
 ''' to 20), request text (bytes 21 to 40). GetSender is the text Form1 keeps in block 59.
 ''' </summary>
 Public Class PanelSimOptions
-    Inherits UserControl
+    Inherits SettingsPanel
 
     Private ReadOnly Options As New SettingsBlock
     Private ReadOnly Sender As TextBox = TextField(20)
-    Private lng As Localizations.languages
 
     Public Sub New()
         Dim grid As TableLayoutPanel = Table(2)
@@ -19,16 +18,6 @@ Public Class PanelSimOptions
         AddRow(grid, Caption("pnstr25"), Sender)
         Controls.Add(grid)
     End Sub
-
-    Public Property Language As Localizations.languages
-        Get
-            Return lng
-        End Get
-        Set(value As Localizations.languages)
-            lng = value
-            Relabel(Me, value)
-        End Set
-    End Property
 
     Public Function GET_SIM_OPTIONS() As Byte()
         Return Options.Bytes

@@ -5,11 +5,10 @@
 ''' 20): phone number (bytes 0 to 19), name (bytes 20 to 39), alarm SMS (byte 40, 0/1).
 ''' </summary>
 Public Class PanelUsers
-    Inherits UserControl
+    Inherits SettingsPanel
 
     Private ReadOnly Password As TextBox = TextField(4, 60)
     Private ReadOnly Users(7) As SettingsBlock
-    Private lng As Localizations.languages
 
     Public Sub New()
         Dim grid As TableLayoutPanel = Table(4)
@@ -22,16 +21,6 @@ Public Class PanelUsers
         Controls.Add(grid)
         AutoScroll = True
     End Sub
-
-    Public Property Language As Localizations.languages
-        Get
-            Return lng
-        End Get
-        Set(value As Localizations.languages)
-            lng = value
-            Relabel(Me, value)
-        End Set
-    End Property
 
     Public Function GET_PASSWORD() As String
         Return Password.Text

@@ -99,6 +99,25 @@ Friend Class SettingsBlock
 End Class
 
 ''' <summary>
+''' What the eight settings panels share: Language relabels every caption of the panel.
+''' </summary>
+Public Class SettingsPanel
+    Inherits UserControl
+
+    Private lng As Localizations.languages
+
+    Public Property Language As Localizations.languages
+        Get
+            Return lng
+        End Get
+        Set(value As Localizations.languages)
+            lng = value
+            Relabel(Me, value)
+        End Set
+    End Property
+End Class
+
+''' <summary>
 ''' The parts the panels are laid out with. A control whose Tag is a key of the string tables is
 ''' relabelled with that key's text when the panel's language changes.
 ''' </summary>

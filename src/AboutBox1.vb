@@ -1,6 +1,5 @@
 ''' <summary>
-''' Shows the program's name, version and description from
-''' My.Application.Info.
+''' Shows the program's name, version and description from My.Application.Info.
 ''' </summary>
 Public Class AboutBox1
     Inherits System.Windows.Forms.Form

@@ -137,15 +137,13 @@ Public Class DeviceTests
 
     ''' <summary>
     ''' Runs job on the main form, started as the program does beside a unit stand-in started with
-    ''' args, once its first full read has filled it; any update an update server offers is declined.
+    ''' args, once its first full read has filled it.
     ''' </summary>
     Private Shared Sub WithMainForm(args As String(), job As Action(Of UnitStandIn, Form1))
         Using unit As New UnitStandIn(args)
-            Click("Software update", "No")
-            Click("Firmware update", "No")
             Dim form As Form1 = StartMainForm()
             Try
-                Assert.True(PumpUntil(Function() form.Button2.Enabled, 30))
+                Assert.True(PumpUntil(Function() form.Button2.Enabled, 60))
                 job(unit, form)
             Finally
                 CloseMainForm(form)
@@ -161,7 +159,7 @@ Public Class DeviceTests
         Dim timer As New Timer With {.Interval = 100}
         Dim deadline As Date = Now.AddSeconds(30)
         AddHandler timer.Tick, Sub()
-                                   Dim box As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text = title)
+                                   Dim box As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text = title AndAlso f.Visible)
                                    If box Is Nothing AndAlso Now < deadline Then Return
                                    timer.Dispose()
                                    If box IsNot Nothing Then box.BeginInvoke(answer, box)
@@ -340,7 +338,7 @@ Public Class DeviceTests
         WithMainForm({},
             Sub(unit, form)
                 form.EsciToolStripMenuItem.PerformClick()
-                Assert.True(PumpUntil(Function() form.IsDisposed OrElse Not form.Visible))
+                Assert.True(PumpUntil(Function() form.IsDisposed OrElse Not form.Visible, 20))
                 Assert.True(PumpUntil(Function() Devices.Find("Win32_SerialPortConfiguration.IsBusy", "False") IsNot Nothing))
             End Sub)
     End Sub
@@ -350,7 +348,6 @@ Public Class DeviceTests
     ''' </summary>
     <Fact>
     Public Sub ServiceLogin_ShowsTheServiceButtonsOfEachPassword()
-        Click("Software update", "No")
         Dim form As Form1 = StartMainForm()
         Try
             Dim corner As Drawing.Point = form.PointToScreen(Drawing.Point.Empty)

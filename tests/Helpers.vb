@@ -19,11 +19,15 @@ Module Helpers
 
     ''' <summary>
     ''' Stops the form's link to the unit, waiting for its worker thread, and disposes the form.
+    ''' Its controls are finalized now: left for the test domain's unload, they can outlast its
+    ''' time limit.
     ''' </summary>
     Sub CloseMainForm(form As Form1)
         Dim butler As Global.SMSBxx2.SMSBxx2 = Member(form, "Butler")
         If butler IsNot Nothing Then butler.Close().Invoke()
         form.Dispose()
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
     End Sub
 
     Function PumpUntil(condition As Func(Of Boolean), Optional seconds As Integer = 10) As Boolean

@@ -12,8 +12,6 @@ Public Class PanelTests
             test(form)
         Finally
             CloseMainForm(form)
-            GC.Collect()
-            GC.WaitForPendingFinalizers()
         End Try
     End Sub
 

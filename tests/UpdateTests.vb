@@ -36,17 +36,19 @@ Public Class UpdateTests
 
     ''' <summary>
     ''' Waits for the program's message box with the button, presses it and returns the box's
-    ''' caption; Nothing if no such box came before the task ended.
+    ''' caption; Nothing if no such box came before the task ended. A box is pressed once shown:
+    ''' showing it resets its result.
     ''' </summary>
     Private Shared Function Answer(task As Task, button As String) As String
         Dim box As Form = Nothing
         PumpUntil(Function()
-                      box = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Controls.OfType(Of Button).Any(Function(b) b.Text = button))
+                      box = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible AndAlso f.Controls.OfType(Of Button).Any(Function(b) b.Text = button))
                       Return box IsNot Nothing OrElse task.IsCompleted
                   End Function, 30)
         If box Is Nothing Then Return Nothing
         Dim caption As String = box.Text
         box.Invoke(Sub() box.Controls.OfType(Of Button).First(Function(b) b.Text = button).PerformClick())
+        Assert.True(task.Wait(30000), "the check did not end")
         Return caption
     End Function
 
@@ -54,16 +56,18 @@ Public Class UpdateTests
     Public Sub SoftwareCheck_SameVersion_SaysUpToDate()
         Serve(My.Application.Info.Version.ToString)
         Dim check = software_update.CheckForUpdates(False)
-        Assert.Equal("Software update", Answer(check, "OK"))
+        Dim caption As String = Answer(check, "OK")
         Assert.False(check.Result)
+        Assert.Equal("Software update", caption)
     End Sub
 
     <Fact>
     Public Sub SoftwareCheck_HigherVersion_OffersAndDownloadsInstaller()
         Serve("99.0.0.0")
         Dim check = software_update.CheckForUpdates(True)
-        Assert.Equal("Software update", Answer(check, "Yes"))
+        Dim caption As String = Answer(check, "Yes")
         Assert.True(check.Result)
+        Assert.Equal("Software update", caption)
         Dim installer As String = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, "SMSBxx2-V3_Series_installer.exe")
         If IO.File.Exists(installer) Then IO.File.Delete(installer)
         Assert.True(software_update.Download().Result)
