@@ -421,6 +421,8 @@ Public Module firmware_update
             My.Computer.FileSystem.WriteAllBytes(UpdatePath & "\P1.hex", My.Resources.SMSBxx2_V3_P1_202, False)
             My.Computer.FileSystem.WriteAllBytes(UpdatePath & "\P2.hex", My.Resources.SMSBxx2_V3_P2_202, False)
 
+            Threading.Thread.Sleep(5000)
+
             Directory.SetCurrentDirectory(UpdatePath)
 
             If Not SearchHidPort(strPort) Then Throw New Exception
