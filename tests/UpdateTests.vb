@@ -8,6 +8,15 @@ Public Class UpdateTests
     Private ReadOnly Root As String = IO.Path.Combine(IO.Path.GetTempPath(), "smsb-update-server")
     Private Server As Diagnostics.Process
 
+    ''' <summary>
+    ''' The program shows its main form before any check. Mono's Windows Forms runs every awaited
+    ''' continuation on the thread that made its synchronization context first, so that is made
+    ''' here on the test's thread, not by a check's message box on a pool thread.
+    ''' </summary>
+    Public Sub New()
+        Dim first As New WindowsFormsSynchronizationContext
+    End Sub
+
     Private Sub Serve(softwareVersion As String)
         My.Computer.FileSystem.CopyDirectory(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "update-server"), Root, True)
         Dim xml As String = IO.Path.Combine(Root, "software", "smsbxx2-v3", "update.xml")
