@@ -38,9 +38,15 @@ Friend Class SettingsBlock
         End Set
     End Property
 
+    ''' <summary>
+    ''' A number is what its box shows: Mono's NumericUpDown can miss a one-key entry in Value.
+    ''' </summary>
     Private Shared Function Value(control As Control) As Object
         If TypeOf control Is CheckBox Then Return DirectCast(control, CheckBox).Checked
-        If TypeOf control Is NumericUpDown Then Return DirectCast(control, NumericUpDown).Value
+        If TypeOf control Is NumericUpDown Then
+            Correct(control)
+            Return DirectCast(control, NumericUpDown).Value
+        End If
         Return control.Text
     End Function
 

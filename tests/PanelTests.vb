@@ -219,6 +219,17 @@ Public Class PanelTests
     End Sub
 
     <Fact>
+    Public Sub NumberTypedWithOneKey_ReachesTheBlock()
+        WithForm(
+            Sub(form)
+                Invoke(form, "ReadFrombutler", New eeprom)
+                Cell(form.PanelRing1, 1, 2).Text = "5"
+                Dim back As eeprom = Invoke(form, "WriteIntoButler")
+                Assert.Equal(Bytes(0, 5), back(60).Skip(5).Take(2))
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub Model_ShowsOnlyTheInputsAndRelaysTheModelHas()
         WithForm(
             Sub(form)
