@@ -17,11 +17,12 @@ Public Class Form1
     Private Async Sub soft_upd(ByVal silent As Boolean)
         If Await software_update.CheckForUpdates(silent) Then
             ' After a successful download the form closes and End stops the process at once. If
-            ' the update was found but not downloaded, Butler is recreated and restarted.
+            ' the update was found but not downloaded, Butler is closed, recreated and restarted.
             If Await software_update.Download Then
                 Me.Close()
                 End
             End If
+            Await Task.Run(Butler.Close())
             Butler = New SMSBxx2
             Butler.Start()
         End If

@@ -45,19 +45,27 @@ Public Class UpdateTests
 
     ''' <summary>
     ''' Waits for the program's message box with the button, presses it and returns the box's
-    ''' caption; Nothing if no such box came before the task ended. A box is pressed once shown:
-    ''' showing it resets its result.
+    ''' caption; Nothing if no such box came before ended. A box is pressed once shown: showing it
+    ''' resets its result.
     ''' </summary>
-    Private Shared Function Answer(task As Task, button As String) As String
+    Private Shared Function Press(button As String, ended As Func(Of Boolean)) As String
         Dim box As Form = Nothing
         PumpUntil(Function()
                       box = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible AndAlso f.Controls.OfType(Of Button).Any(Function(b) b.Text = button))
-                      Return box IsNot Nothing OrElse task.IsCompleted
+                      Return box IsNot Nothing OrElse ended()
                   End Function, 30)
         If box Is Nothing Then Return Nothing
         Dim caption As String = box.Text
         box.Invoke(Sub() box.Controls.OfType(Of Button).First(Function(b) b.Text = button).PerformClick())
-        Assert.True(task.Wait(30000), "the check did not end")
+        Return caption
+    End Function
+
+    ''' <summary>
+    ''' Presses the button of the check's message box, then waits for the check to end.
+    ''' </summary>
+    Private Shared Function Answer(task As Task, button As String) As String
+        Dim caption As String = Press(button, Function() task.IsCompleted)
+        If caption IsNot Nothing Then Assert.True(task.Wait(30000), "the check did not end")
         Return caption
     End Function
 
@@ -81,6 +89,26 @@ Public Class UpdateTests
         If IO.File.Exists(installer) Then IO.File.Delete(installer)
         Assert.True(software_update.Download().Result)
         Assert.True(IO.File.Exists(installer))
+    End Sub
+
+    ''' <summary>
+    ''' The start-up check offers a newer version whose installer is not there: the form's first
+    ''' link stops before the new one starts.
+    ''' </summary>
+    <Fact>
+    Public Sub SoftwareCheck_DownloadFails_StopsTheFirstLinkBeforeTheNext()
+        Serve("99.0.0.0")
+        IO.File.Delete(IO.Path.Combine(Root, "software", "smsbxx2-v3", "SMSBxx2-V3_Series_installer.exe"))
+        Dim form As Form1 = StartMainForm()
+        Try
+            Dim first As Global.SMSBxx2.SMSBxx2 = Member(form, "Butler")
+            Assert.Equal("Software update", Press("Yes", Function() False))
+            Assert.NotNull(Press("OK", Function() False))
+            Assert.True(PumpUntil(Function() Member(form, "Butler") IsNot first, 30))
+            Assert.False(CType(Member(first, "SearchThread"), Threading.Thread).IsAlive)
+        Finally
+            CloseMainForm(form)
+        End Try
     End Sub
 
     <Fact>
