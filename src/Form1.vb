@@ -300,7 +300,7 @@ Public Class Form1
     Public Sub frmenabled(b As Boolean)
         ToolStripButton3.Enabled = b
         ToolStripButton4.Enabled = b
-        Button1.Enabled = b
+        Button1.Enabled = b AndAlso Not CheckBox1.Checked
         Button2.Enabled = b
         Button3.Enabled = b
         Button4.Enabled = b
