@@ -629,6 +629,7 @@ Public Class Form1
             Try
                 Process.Start(quick_reference)
             Catch ex As Exception
+                MsgBox(ex.Message)
             End Try
         End If
     End Sub
