@@ -741,8 +741,8 @@ Public Class Form1
     Private Async Sub EsciToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles EsciToolStripMenuItem.Click
         If Butler IsNot Nothing Then
             Await Task.Run(Butler.Close())
-            Me.Close()
         End If
+        Me.Close()
     End Sub
 
 End Class
