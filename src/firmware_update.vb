@@ -421,18 +421,21 @@ Public Module firmware_update
             My.Computer.FileSystem.WriteAllBytes(UpdatePath & "\P1.hex", My.Resources.SMSBxx2_V3_P1_202, False)
             My.Computer.FileSystem.WriteAllBytes(UpdatePath & "\P2.hex", My.Resources.SMSBxx2_V3_P2_202, False)
 
-            Threading.Thread.Sleep(5000)
-
             Directory.SetCurrentDirectory(UpdatePath)
 
-            If Not SearchHidPort(strPort) Then Throw New Exception
+            ' The unit takes a while to restart as the bootloader, so the search is repeated.
+            sw.Start()
+            Do
+                Threading.Thread.Sleep(500)
+            Loop Until SearchHidPort(strPort) OrElse sw.ElapsedMilliseconds >= 10000
             If strPort <> "P1#B482" Then Throw New Exception
-            Dim pr As Process = Process.Start("mphid.exe", "-p f07a -w P1.hex -s -r")
-            pr.WaitForExit()
-            If pr.ExitCode <> 0 Then Throw New Exception
+            Using pr = Process.Start("mphid.exe", "-p f07a -w P1.hex -s -r")
+                pr.WaitForExit()
+                If pr.ExitCode <> 0 Then Throw New Exception
+            End Using
 
             strPort = ""
-            sw.Start()
+            sw.Restart()
             Do
                 Threading.Thread.Sleep(500)
                 If SearchHidPort(strPort) Then
@@ -444,9 +447,10 @@ Public Module firmware_update
             Loop Until sw.ElapsedMilliseconds >= 10000
 
             If Not found Then Throw New Exception
-            pr = Process.Start("mphid.exe", "-p f07a -w P2.hex -s -r")
-            pr.WaitForExit()
-            If pr.ExitCode <> 0 Then Throw New Exception
+            Using pr = Process.Start("mphid.exe", "-p f07a -w P2.hex -s -r")
+                pr.WaitForExit()
+                If pr.ExitCode <> 0 Then Throw New Exception
+            End Using
 
             Directory.SetCurrentDirectory(CurrentPath)
             Return True

@@ -333,6 +333,26 @@ Public Class DeviceTests
             End Sub)
     End Sub
 
+    ''' <summary>
+    ''' The unit shows up as the bootloader only 7 s after the command: Flash waits for it.
+    ''' </summary>
+    <Fact>
+    Public Sub Flash_WaitsForTheBootloaderToShowUp()
+        WithMainForm({"--revision", "201"},
+            Sub(unit, form)
+                Dim announced As String = IO.Path.Combine(Devices.Folder, "unit.dev")
+                Task.Run(Sub()
+                             Threading.SpinWait.SpinUntil(Function() unit.Count("plugged as the bootloader") > 0)
+                             IO.File.Move(announced, IO.Path.ChangeExtension(announced, ".late"))
+                             Threading.Thread.Sleep(7000)
+                             IO.File.Move(IO.Path.ChangeExtension(announced, ".late"), announced)
+                         End Sub)
+                Click("Error!", "OK")
+                Invoke(form, "ToolStripButton8_Click", form, EventArgs.Empty)
+                Assert.True(unit.WaitFor("P2 written, firmware 2.02"))
+            End Sub)
+    End Sub
+
     <Fact>
     Public Sub FileExit_ClosesTheLinkAndTheProgram()
         WithMainForm({},
