@@ -316,6 +316,7 @@ Public Module firmware_update
             End If
 
             flashed = False
+            sw.Restart()
             Do
                 Threading.Thread.Sleep(500)
                 If SearchHidPort(strPort) Then
