@@ -352,9 +352,10 @@ Public Module firmware_update
 
         Try
             xmlFile = XmlReader.Create("http://update.vendor.example/firmware/smsbxx2-v3/update.xml")
-            xmlDoc = New XmlSerializer(GetType(UpdateInfo))
-            info = CType(xmlDoc.Deserialize(xmlFile), UpdateInfo)
-            xmlFile.Close()
+            Using xmlFile
+                xmlDoc = New XmlSerializer(GetType(UpdateInfo))
+                info = CType(xmlDoc.Deserialize(xmlFile), UpdateInfo)
+            End Using
             If Not info Is Nothing Then Return True
         Catch ex As Exception
         End Try

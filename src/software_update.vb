@@ -28,9 +28,10 @@ Public Module software_update
         Try
             Dim reader = XmlReader.Create("http://update.vendor.example/software/smsbxx2-v3/update.xml")
 
-            Dim xs = New XmlSerializer(GetType(UpdateInfo))
-            info = CType(xs.Deserialize(reader), UpdateInfo)
-            reader.Close()
+            Using reader
+                Dim xs = New XmlSerializer(GetType(UpdateInfo))
+                info = CType(xs.Deserialize(reader), UpdateInfo)
+            End Using
 
             If info IsNot Nothing Then Return True
         Catch ex As Exception
