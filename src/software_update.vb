@@ -18,7 +18,7 @@ Public Module software_update
     Private str2() As String = {"Software update", "Aggiornamento software", "Software-Aktualisierung", "Mise à jour du logiciel", "Actualización del software"}
     Private str3() As String = {"The software is updated.", "Il software è aggiornato.", "Die Software ist auf dem neuesten Stand.", "Le logiciel est à jour.", "El software está actualizado."}
 
-    Private Function GetOnlineUpdateInfo(ByRef info As UpdateInfo) As Boolean
+    Private Function GetOnlineUpdateInfo(ByRef info As UpdateInfo, silent As Boolean) As Boolean
 
 
         If My.Computer.Network.IsAvailable = False Then Return False
@@ -35,7 +35,7 @@ Public Module software_update
 
             If info IsNot Nothing Then Return True
         Catch ex As Exception
-
+            If silent = False Then MsgBox(ex.Message, MsgBoxStyle.Critical)
         End Try
 
         Return False
@@ -64,7 +64,7 @@ Public Module software_update
         Return Task.Factory.StartNew(Function()
                                          Dim update As software_update.UpdateInfo = Nothing
 
-                                         If GetOnlineUpdateInfo(update) Then
+                                         If GetOnlineUpdateInfo(update, silent) Then
 
                                              Dim onlineVersion As New Version(update.Version)
 
