@@ -26,9 +26,7 @@ Public Module software_update
         If My.Computer.Network.Ping("vendor.example") = False Then Return False
 
         Try
-            Dim reader = XmlReader.Create("http://update.vendor.example/software/smsbxx2-v3/update.xml")
-
-            Using reader
+            Using reader = XmlReader.Create("http://update.vendor.example/software/smsbxx2-v3/update.xml")
                 Dim xs = New XmlSerializer(GetType(UpdateInfo))
                 info = CType(xs.Deserialize(reader), UpdateInfo)
             End Using
