@@ -4,8 +4,8 @@ Imports System.Management
 Imports System.ComponentModel
 Imports myControls
 Public Class SMSBxx2
-    Private Const MinimunHWVersion As Integer = 3
-    Private Const MinimunFWVersion As Integer = 100
+    Private Const MinimumHWVersion As Integer = 3
+    Private Const MinimumFWVersion As Integer = 100
     Public Class Win32_SerialPort
         Public Property Availability As UShort
         Public Property Binary As Boolean
@@ -23,42 +23,42 @@ Public Class SMSBxx2
     End Class
     ''' <summary>
     ''' Scans every serial port and stops at the first whose PNPDeviceID contains both "04D8" and
-    ''' "0057". The test is repeated after the loop because SerialPort otherwise holds the last port
+    ''' "0057". The test is repeated after the loop because port otherwise holds the last port
     ''' scanned. w32port is only set on True.
     ''' </summary>
     Public Function SearchUsbSerialPort(ByRef w32port As Win32_SerialPort) As Boolean
-        Dim SerialPort As New Win32_SerialPort
+        Dim port As New Win32_SerialPort
 
         Try
 
-            Dim scope As New ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_SerialPort")
-            For Each obj As ManagementObject In scope.Get()
-                SerialPort.Availability = CUShort(obj("Availability"))
-                SerialPort.Binary = CBool(obj("Binary"))
-                SerialPort.Caption = CStr(obj("Caption"))
-                SerialPort.ConfigManagerErrorCode = CUInt(obj("ConfigManagerErrorCode"))
-                SerialPort.ConfigManagerUserConfig = CBool(obj("ConfigManagerUserConfig"))
-                SerialPort.CreationClassName = CStr(obj("CreationClassName"))
-                SerialPort.Description = CStr(obj("Description"))
-                SerialPort.DeviceID = CStr(obj("DeviceID"))
-                SerialPort.Name = CStr(obj("Name"))
-                SerialPort.PNPDeviceID = CStr(obj("PNPDeviceID"))
-                SerialPort.Status = CStr(obj("Status"))
-                SerialPort.StatusInfo = CUShort(obj("StatusInfo"))
-                If Not SerialPort.PNPDeviceID Is Nothing AndAlso SerialPort.PNPDeviceID.Contains("04D8") AndAlso SerialPort.PNPDeviceID.Contains("0057") Then
+            Dim searcher As New ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_SerialPort")
+            For Each obj As ManagementObject In searcher.Get()
+                port.Availability = CUShort(obj("Availability"))
+                port.Binary = CBool(obj("Binary"))
+                port.Caption = CStr(obj("Caption"))
+                port.ConfigManagerErrorCode = CUInt(obj("ConfigManagerErrorCode"))
+                port.ConfigManagerUserConfig = CBool(obj("ConfigManagerUserConfig"))
+                port.CreationClassName = CStr(obj("CreationClassName"))
+                port.Description = CStr(obj("Description"))
+                port.DeviceID = CStr(obj("DeviceID"))
+                port.Name = CStr(obj("Name"))
+                port.PNPDeviceID = CStr(obj("PNPDeviceID"))
+                port.Status = CStr(obj("Status"))
+                port.StatusInfo = CUShort(obj("StatusInfo"))
+                If Not port.PNPDeviceID Is Nothing AndAlso port.PNPDeviceID.Contains("04D8") AndAlso port.PNPDeviceID.Contains("0057") Then
                     Exit For
                 End If
             Next
-            If Not SerialPort.PNPDeviceID Is Nothing AndAlso SerialPort.PNPDeviceID.Contains("04D8") AndAlso _
-                    SerialPort.PNPDeviceID.Contains("0057") Then
-                Dim Wql As [String] = ("SELECT * FROM Win32_SerialPortConfiguration WHERE Caption = '" + SerialPort.DeviceID + "'")
-                scope = New ManagementObjectSearcher("root\CIMV2", Wql)
+            If Not port.PNPDeviceID Is Nothing AndAlso port.PNPDeviceID.Contains("04D8") AndAlso _
+                    port.PNPDeviceID.Contains("0057") Then
+                Dim Wql As String = ("SELECT * FROM Win32_SerialPortConfiguration WHERE Caption = '" + port.DeviceID + "'")
+                searcher = New ManagementObjectSearcher("root\CIMV2", Wql)
                 ' If several configuration rows match, the last one sets IsBusy; with none it
                 ' stays False.
-                For Each obj As ManagementObject In scope.[Get]()
-                    SerialPort.IsBusy = CBool(obj("IsBusy"))
+                For Each obj As ManagementObject In searcher.Get()
+                    port.IsBusy = CBool(obj("IsBusy"))
                 Next
-                w32port = SerialPort
+                w32port = port
                 Return True
             Else
                 Return False
@@ -126,14 +126,10 @@ Public Class SMSBxx2
                 Ch2_value = ByteConversion.BytesToSignedWord(data(16), data(17))
                 Ch1_precision = data(18)
                 Ch2_precision = data(19)
-                Dim tmp As String = ""
-                Dim tmp1 As String = ""
                 Using cs As New MeasureUnitCharset
-                    tmp = cs.ConvertCharsetValuesToString(data(20), data(21), data(22), data(23), data(24), data(25))
-                    tmp1 = cs.ConvertCharsetValuesToString(data(26), data(27), data(28), data(29), data(30), data(31))
+                    Ch1_Symbol = cs.ConvertCharsetValuesToString(data(20), data(21), data(22), data(23), data(24), data(25))
+                    Ch2_Symbol = cs.ConvertCharsetValuesToString(data(26), data(27), data(28), data(29), data(30), data(31))
                 End Using
-                Ch1_Symbol = tmp
-                Ch2_Symbol = tmp1
                 Dim val As Short
                 If Short.TryParse(CStr(ByteConversion.BytesToSignedWord(data(32), data(33))), val) Then
                     ' The unit reports credit in hundredths, for example 1234 -> "12.34"; -100
@@ -146,7 +142,7 @@ Public Class SMSBxx2
                 Else
                     Return False
                 End If
-                DebugFull = If(data(34) = 0, False, True)
+                DebugFull = data(34) <> 0
                 Return True
             Catch ex As Exception
                 Return False
@@ -180,8 +176,8 @@ Public Class SMSBxx2
     Private SerialPort As SerialPort
     Dim Relay_ID As Byte
     Dim UpdateRTCFlag As Boolean
-    Dim ReadEpromFlag As Boolean
-    Dim WriteEpromFlag As Boolean
+    Dim ReadEepromFlag As Boolean
+    Dim WriteEepromFlag As Boolean
     Dim WriteRelayFlag As Boolean
     Dim Calch1flag As Boolean
     Dim Calch2flag As Boolean
@@ -357,8 +353,8 @@ Public Class SMSBxx2
                     End If
                 End If
             End If
-            If ReadEpromFlag Then
-                ReadEpromFlag = False
+            If ReadEepromFlag Then
+                ReadEepromFlag = False
                 If ReadFullEeprom() Then
                     Utility.Raise(ReadDataCompleteEvent, Me, New ReadDataEventargs(ReadBuffer))
                 End If
@@ -379,13 +375,13 @@ Public Class SMSBxx2
         Else
             ' Write, apply, then queue a read-back so ReadDataComplete delivers the stored image.
             ' The flag is cleared first, so a failed write is not retried.
-            If WriteEpromFlag = True Then
-                WriteEpromFlag = False
+            If WriteEepromFlag = True Then
+                WriteEepromFlag = False
                 If WriteFullEeprom(True) Then
                     Call Thread.Sleep(500)
                     If WriteApply() Then
                         Call Thread.Sleep(500)
-                        ReadEpromFlag = True
+                        ReadEepromFlag = True
                         Return True
                     End If
                 End If
@@ -421,7 +417,6 @@ Public Class SMSBxx2
     Private Sub WriteLog(ByVal txt As String)
         Utility.Raise(DebugReceivedEvent, Me, New DebugEventargs(txt))
         Try
-            Dim logDir As String = My.Application.Info.DirectoryPath
             My.Computer.FileSystem.WriteAllText("log.txt", txt, True)
         Catch ex As Exception
 
@@ -459,8 +454,7 @@ Public Class SMSBxx2
             For i As Integer = 0 To 19
                 bytemsgcurr(i) = CByte(SerialPort.ReadByte)
             Next
-            Dim tmp As String = ByteConversion.BytesToAscii(bytemsgcurr)
-            _Get_Operator = (tmp)
+            _Get_Operator = ByteConversion.BytesToAscii(bytemsgcurr)
             Return True
         Catch ex As Exception
         End Try
@@ -509,18 +503,18 @@ Public Class SMSBxx2
             buff(0) = 17
             ' Year is sent as an offset from 2000, for example 2024 -> 24; years outside 2000-2255
             ' throw in the Byte conversion and the write fails.
-            buff(1) = CType((SystemClock.Year - 2000), Byte)
-            buff(2) = CType((SystemClock.Month), Byte)
-            buff(3) = CType((SystemClock.Day), Byte)
+            buff(1) = CByte(SystemClock.Year - 2000)
+            buff(2) = CByte(SystemClock.Month)
+            buff(3) = CByte(SystemClock.Day)
             ' DayOfWeek counts Sunday as 0, but the unit takes Monday=1 to Sunday=7.
             If SystemClock.DayOfWeek = DayOfWeek.Sunday Then
                 buff(4) = 7
             Else
                 buff(4) = CByte(SystemClock.DayOfWeek)
             End If
-            buff(5) = CType((SystemClock.Hour), Byte)
-            buff(6) = CType((SystemClock.Minute), Byte)
-            buff(7) = CType((SystemClock.Second), Byte)
+            buff(5) = CByte(SystemClock.Hour)
+            buff(6) = CByte(SystemClock.Minute)
+            buff(7) = CByte(SystemClock.Second)
             ' Only the first 10 bytes of the buffer are sent; bytes 8 and 9 stay zero.
             SerialPort.Write(buff, 0, 10)
             If SerialPort.ReadByte = 1 Then
@@ -625,25 +619,19 @@ Public Class SMSBxx2
     ''' attempts, and one failing block stops the run with earlier blocks already stored.
     ''' </summary>
     Private Function WriteFullEeprom(Optional ByVal full As Boolean = False) As Boolean
-        Dim timer As New Stopwatch
         Dim retry As Integer = 0
-        timer.Start()
         For i As Integer = 1 To 360
             Call Thread.Sleep(10)
             retry = 0
-            While WriteEeprom(CUShort(i * 64), WriteBuffer(i)) = False
+            While WriteEeprom(CUShort(i * eeprom.BlockSize), WriteBuffer(i)) = False
                 retry += 1
                 If retry = 3 Then
-                    timer.Stop()
-                    GoTo WriteFullEeprom__Error
+                    Return False
                 End If
             End While
             Utility.Raise(ProgressChangedEvent, Me, New ProgressEventargs(i, 360, 0))
         Next
-        timer.Stop()
         Return True
-WriteFullEeprom__Error:
-        Return False
     End Function
     Private Function WriteEeprom(ByVal address As UShort, ByVal data As Byte()) As Boolean
         Try
@@ -728,10 +716,10 @@ WriteFullEeprom__Error:
     ''' These public calls only set flags; the worker thread does the serial work on a later pass.
     ''' </summary>
     Public Sub ReadEepromFull()
-        ReadEpromFlag = True
+        ReadEepromFlag = True
     End Sub
     Public Sub WriteEepromFull()
-        WriteEpromFlag = True
+        WriteEepromFlag = True
     End Sub
     ''' <summary>
     ''' Replaces any pending WriteBuffer with the factory image and writes it through the same
@@ -741,7 +729,7 @@ WriteFullEeprom__Error:
         Dim Rstbuff As New eeprom
         Rstbuff.bytes = My.Resources.FactoryFile
         WriteBuffer = Rstbuff
-        WriteEpromFlag = True
+        WriteEepromFlag = True
     End Sub
     ''' <summary>
     ''' Only ids 1 to 4 change Relay_ID; any other id still sets the flag and toggles the previously
