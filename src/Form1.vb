@@ -273,7 +273,6 @@ Public Class Form1
 
             ' Credit is marked as available only when the first SIM option byte is above zero.
             Synoptic1.Set_Credit((PanelSimOptions1.GET_SIM_OPTIONS()(0) > 0), cr)
-            T = Nothing
         End If
         Synoptic1.cops = Butler.Get_Operator
     End Sub
@@ -284,7 +283,7 @@ Public Class Form1
     ''' manual reads.
     ''' </summary>
     Private Async Sub Butler_ReadDataComplete(sender As Object, e As SMSBxx2.ReadDataEventargs) Handles Butler.ReadDataComplete
-        ReadFrombutler(Butler.ReadBuffer)
+        ReadFromButler(Butler.ReadBuffer)
         tempeeprom = Butler.ReadBuffer
         frmenabled(True)
         If first_connection Then
@@ -313,20 +312,20 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Builds the device image from the panels. The slot numbers must match ReadFrombutler exactly,
+    ''' Builds the device image from the panels. The slot numbers must match ReadFromButler exactly,
     ''' because a saved file and the device both use this layout. Slots 5 to 12, 21, 38 and 56 are
     ''' not touched in either direction.
     ''' </summary>
     Private Function WriteIntoButler() As eeprom
         Dim T As New eeprom()
-        Dim TArray(63) As Byte
+        Dim TArray() As Byte
 
         T(1) = PanelDigitalInputs1.GET_SETTINGS()
         T(2) = PanelAnalogInputs1.GET_SETTINGS()
         T(3) = PanelDigitalInputs1.GET_SETTINGS2()
-        ' ReadFrombutler takes the password only from bytes 0 to 3 of block 4, while byte 6 of the
+        ' ReadFromButler takes the password only from bytes 0 to 3 of block 4, while byte 6 of the
         ' same block carries the Auto update checkbox. These positions must stay apart.
-        TArray = myControls.ByteConversion.AsciiToBytes(PanelUsers1.GET_PASSWORD, 64)
+        TArray = myControls.ByteConversion.AsciiToBytes(PanelUsers1.GET_PASSWORD, eeprom.BlockSize)
         If (CheckBox1.Checked) Then
             TArray(6) = &H1
         Else
@@ -381,7 +380,7 @@ Public Class Form1
 
         T(57) = PanelSimOptions1.GET_SIM_OPTIONS
         T(58) = PanelPeriodic1.GET_SETTINGS
-        T(59) = myControls.ByteConversion.AsciiToBytes(PanelSimOptions1.GetSender, 64)
+        T(59) = myControls.ByteConversion.AsciiToBytes(PanelSimOptions1.GetSender, eeprom.BlockSize)
         T(60) = PanelRing1.GET_SETTINGS
         Dim Idx As Integer = 0
         ' Ring users fill consecutive slots from 61 in the order the panel returns them. Reading
@@ -394,7 +393,7 @@ Public Class Form1
         Return T
     End Function
 
-    Private Sub ReadFrombutler(eep As eeprom)
+    Private Sub ReadFromButler(eep As eeprom)
         PanelDigitalInputs1.SET_SETTINGS(eep(1))
         PanelAnalogInputs1.SET_SETTINGS(eep(2))
         PanelDigitalInputs1.SET_SETTINGS2(eep(3))
@@ -553,7 +552,7 @@ Public Class Form1
                     If bytes.Length = 32768 Then
                         Dim ep As New eeprom
                         ep.bytes = bytes
-                        ReadFrombutler(ep)
+                        ReadFromButler(ep)
                     End If
                 End If
             End Using
@@ -615,11 +614,11 @@ Public Class Form1
 
     End Sub
 
-    Private Sub ToolStripButton5_Click_1(sender As Object, e As EventArgs) Handles ToolStripButton5.Click
+    Private Sub ToolStripButton5_Click(sender As Object, e As EventArgs) Handles ToolStripButton5.Click
         Butler.calibratech1()
     End Sub
 
-    Private Sub ToolStripButton6_Click_1(sender As Object, e As EventArgs) Handles ToolStripButton6.Click
+    Private Sub ToolStripButton6_Click(sender As Object, e As EventArgs) Handles ToolStripButton6.Click
         Butler.calibratech2()
     End Sub
 
@@ -696,7 +695,7 @@ Public Class Form1
     ''' Checking offline mode shows the two model links on the front panel. Either way, the front
     ''' panel covers the editor until a model is chosen or a device connects.
     ''' </summary>
-    Private Sub ToolStripMenuItem1_CheckedChanged(sender As Object, e As EventArgs) Handles OfflineToolStripMenuItem.CheckedChanged
+    Private Sub OfflineToolStripMenuItem_CheckedChanged(sender As Object, e As EventArgs) Handles OfflineToolStripMenuItem.CheckedChanged
         LinkLabel1.Visible = OfflineToolStripMenuItem.Checked
         LinkLabel2.Visible = OfflineToolStripMenuItem.Checked
         PanelloFronte.Visible = True
@@ -705,7 +704,7 @@ Public Class Form1
 
     Private Sub CheckBox1_CheckedChanged(sender As Object, e As EventArgs) Handles CheckBox1.CheckedChanged
         ' Manual clock update is available only while Auto update is unchecked.
-        Button1.Enabled = CheckBox1.Checked = False
+        Button1.Enabled = Not CheckBox1.Checked
     End Sub
 
     Private Sub ToolStripButton7_Click(sender As Object, e As EventArgs) Handles ToolStripButton7.Click

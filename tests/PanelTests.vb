@@ -2,7 +2,7 @@ Imports myControls
 
 ''' <summary>
 ''' The eight settings panels as Form1 joins them: an image read into the panels with
-''' ReadFrombutler and built back with WriteIntoButler, as for the unit and for a file.
+''' ReadFromButler and built back with WriteIntoButler, as for the unit and for a file.
 ''' </summary>
 Public Class PanelTests
 
@@ -40,7 +40,7 @@ Public Class PanelTests
                 ' the text of block 59.
                 eep(4) = Bytes(AscW("1"), AscW("2"), 0, 0, 0, 0, 1).Concat(New Byte(56) {}).ToArray()
                 eep(59) = ByteConversion.AsciiToBytes("TIM", 64)
-                Invoke(form, "ReadFrombutler", eep)
+                Invoke(form, "ReadFromButler", eep)
                 Dim back As eeprom = Invoke(form, "WriteIntoButler")
                 Assert.False(DirectCast(Member(form.PanelRing1, "Users"), DataGridView).AllowUserToAddRows, "a 301st ring user")
                 For Each block As Integer In Enumerable.Range(1, 360).Except({5, 6, 7, 8, 9, 10, 11, 12, 21, 38, 56})
@@ -54,7 +54,7 @@ Public Class PanelTests
         WithForm(
             Sub(form)
                 Dim p As PanelSimOptions = form.PanelSimOptions1
-                Invoke(form, "ReadFrombutler", New eeprom)
+                Invoke(form, "ReadFromButler", New eeprom)
                 DirectCast(Cell(p, 0, 0), CheckBox).Checked = True
                 Cell(p, 1, 1).Text = "404"
                 Cell(p, 1, 2).Text = "CREDIT"
@@ -74,7 +74,7 @@ Public Class PanelTests
                 Dim p As PanelUsers = form.PanelUsers1
                 Dim eep As New eeprom
                 eep(4) = ByteConversion.AsciiToBytes("12", 4)
-                Invoke(form, "ReadFrombutler", eep)
+                Invoke(form, "ReadFromButler", eep)
                 Assert.Equal("12", Cell(p, 1, 0).Text)
                 Cell(p, 1, 0).Text = "4321"
                 Cell(p, 1, 4).Text = "+39333"
@@ -93,7 +93,7 @@ Public Class PanelTests
         WithForm(
             Sub(form)
                 Dim p As PanelDigitalInputs = form.PanelDigitalInputs1
-                Invoke(form, "ReadFrombutler", New eeprom)
+                Invoke(form, "ReadFromButler", New eeprom)
                 DirectCast(Cell(p, 1, 2), CheckBox).Checked = True
                 Cell(p, 4, 2).Text = "Door open"
                 DirectCast(Cell(p, 5, 8), NumericUpDown).Value = 300
@@ -111,7 +111,7 @@ Public Class PanelTests
         WithForm(
             Sub(form)
                 Dim p As PanelAnalogInputs = form.PanelAnalogInputs1
-                Invoke(form, "ReadFrombutler", New eeprom)
+                Invoke(form, "ReadFromButler", New eeprom)
                 DirectCast(Cell(p, 1, 4), CheckBox).Checked = True
                 DirectCast(Cell(p, 2, 4), NumericUpDown).Value = -50
                 Cell(p, 3, 4).Text = "Too cold"
@@ -126,7 +126,7 @@ Public Class PanelTests
         WithForm(
             Sub(form)
                 Dim p As PanelOutputs = form.PanelOutputs1
-                Invoke(form, "ReadFrombutler", New eeprom With {.bytes = Global.SMSBxx2.My.Resources.FactoryFile})
+                Invoke(form, "ReadFromButler", New eeprom With {.bytes = Global.SMSBxx2.My.Resources.FactoryFile})
                 Assert.Equal("OFF", Cell(p, 1, 5).Text)
                 Assert.Equal("ON", Cell(p, 1, 6).Text)
                 Cell(p, 2, 1).Text = "Relay 1 off"
@@ -145,7 +145,7 @@ Public Class PanelTests
         WithForm(
             Sub(form)
                 Dim fail As PanelPowerfail = form.PanelPowerfail1, periodic As PanelPeriodic = form.PanelPeriodic1
-                Invoke(form, "ReadFrombutler", New eeprom)
+                Invoke(form, "ReadFromButler", New eeprom)
                 DirectCast(Cell(fail, 0, 0), CheckBox).Checked = True
                 Cell(fail, 1, 1).Text = "Power back"
                 DirectCast(Cell(fail, 1, 2), NumericUpDown).Value = 120
@@ -170,7 +170,7 @@ Public Class PanelTests
                 eep(61) = ByteConversion.AsciiToBytes("111", 20).Concat(ByteConversion.AsciiToBytes("Ann", 44)).ToArray()
                 eep(63) = ByteConversion.AsciiToBytes("333", 64)
                 eep(64) = ByteConversion.AsciiToBytes("444", 64)
-                Invoke(form, "ReadFrombutler", eep)
+                Invoke(form, "ReadFromButler", eep)
                 Assert.Equal(3, list.Rows.Cast(Of DataGridViewRow).Count(Function(r) Not r.IsNewRow))
                 list.Rows(0).Cells(1).Value = "Anna"
                 list.Rows(1).Cells(0).Value = ""
@@ -202,7 +202,7 @@ Public Class PanelTests
         WithForm(
             Sub(form)
                 Dim digital As PanelDigitalInputs = form.PanelDigitalInputs1, analog As PanelAnalogInputs = form.PanelAnalogInputs1
-                Invoke(form, "ReadFrombutler", New eeprom)
+                Invoke(form, "ReadFromButler", New eeprom)
                 Cell(digital, 5, 1).Text = "9999"
                 Cell(analog, 2, 1).Text = "99999"
                 Cell(analog, 2, 3).Text = "100"
@@ -222,7 +222,7 @@ Public Class PanelTests
     Public Sub NumberTypedWithOneKey_ReachesTheBlock()
         WithForm(
             Sub(form)
-                Invoke(form, "ReadFrombutler", New eeprom)
+                Invoke(form, "ReadFromButler", New eeprom)
                 Cell(form.PanelRing1, 1, 2).Text = "5"
                 Dim back As eeprom = Invoke(form, "WriteIntoButler")
                 Assert.Equal(Bytes(0, 5), back(60).Skip(5).Take(2))
@@ -254,7 +254,7 @@ Public Class PanelTests
                 Dim box As TextBox = Cell(form.PanelDigitalInputs1, 2, 1)
                 Dim eep As New eeprom
                 eep(22) = Enumerable.Repeat(CByte(AscW("b")), 64).ToArray()
-                Invoke(form, "ReadFrombutler", eep)
+                Invoke(form, "ReadFromButler", eep)
                 Assert.Equal(60, box.MaxLength)
                 box.Text = New String("a"c, 70)
                 Dim back As eeprom = Invoke(form, "WriteIntoButler")
