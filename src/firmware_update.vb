@@ -236,19 +236,18 @@ Public Module firmware_update
     End Function
 
     Private Function SearchHidPort(Optional ByRef deviceName As String = "") As Boolean
-        Dim p As New Win32_PnPEntity
         Try
 
-            Dim remoteSearchService As New ManagementObjectSearcher("root\CIMV2",
-                                                                    "SELECT * FROM Win32_PnPEntity WHERE PNPClass = 'HIDClass'")
+            Dim searcher As New ManagementObjectSearcher("root\CIMV2",
+                                                         "SELECT * FROM Win32_PnPEntity WHERE PNPClass = 'HIDClass'")
 
-            For Each service As ManagementObject In remoteSearchService.Get
+            For Each device As ManagementObject In searcher.Get
 
-                If CStr(service.Item("PNPDeviceID")).Contains("USB\VID_04D8&PID_F07A") Then
+                If CStr(device.Item("PNPDeviceID")).Contains("USB\VID_04D8&PID_F07A") Then
 
                     Dim obj() As Object = {Nothing, Nothing}
 
-                    service.InvokeMethod("GetDeviceProperties", obj)
+                    device.InvokeMethod("GetDeviceProperties", obj)
 
                     Dim devData() As ManagementBaseObject = DirectCast(obj(1), ManagementBaseObject())
 
@@ -284,7 +283,7 @@ Public Module firmware_update
         Try
             Dim TmpPath As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\smsbxx2_" & Uinfo.Version.Replace(".", "_")
             Dim sw As New Stopwatch
-            Dim strPort As String = ""
+            Dim deviceName As String = ""
             Dim flashed As Boolean = False
 
             My.Computer.FileSystem.CreateDirectory(TmpPath)
@@ -300,8 +299,8 @@ Public Module firmware_update
             sw.Start()
             Do
                 Threading.Thread.Sleep(500)
-                If SearchHidPort(strPort) Then
-                    If strPort <> "P1#B482" Then Throw New Exception
+                If SearchHidPort(deviceName) Then
+                    If deviceName <> "P1#B482" Then Throw New Exception
                     Using pr = Process.Start("mphid.exe", "-p f07a -w P1.HEX -s -r")
                         pr.WaitForExit()
                         If pr.ExitCode <> 0 Then Throw New Exception
@@ -319,8 +318,8 @@ Public Module firmware_update
             sw.Restart()
             Do
                 Threading.Thread.Sleep(500)
-                If SearchHidPort(strPort) Then
-                    If strPort <> "P2#B482" Then Throw New Exception
+                If SearchHidPort(deviceName) Then
+                    If deviceName <> "P2#B482" Then Throw New Exception
                     Using pr = Process.Start("mphid.exe", "-p f07a -w P2.HEX -s -r")
                         pr.WaitForExit()
                         If pr.ExitCode <> 0 Then Throw New Exception
@@ -368,7 +367,7 @@ Public Module firmware_update
 
         Return Task(Of Boolean).Factory.StartNew(Function()
 
-                                                     Dim v As Integer = Val(smsxx2.Revision)
+                                                     Dim v As Integer = smsxx2.Revision
 
                                                      If My.Computer.Network.IsAvailable Then
 
@@ -415,7 +414,7 @@ Public Module firmware_update
 
             Dim UpdatePath As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\smsbxx2_202_offline"
             Dim sw As New Stopwatch
-            Dim strPort As String = ""
+            Dim deviceName As String = ""
             Dim found As Boolean = False
 
             My.Computer.FileSystem.CreateDirectory(UpdatePath)
@@ -429,19 +428,19 @@ Public Module firmware_update
             sw.Start()
             Do
                 Threading.Thread.Sleep(500)
-            Loop Until SearchHidPort(strPort) OrElse sw.ElapsedMilliseconds >= 10000
-            If strPort <> "P1#B482" Then Throw New Exception
+            Loop Until SearchHidPort(deviceName) OrElse sw.ElapsedMilliseconds >= 10000
+            If deviceName <> "P1#B482" Then Throw New Exception
             Using pr = Process.Start("mphid.exe", "-p f07a -w P1.hex -s -r")
                 pr.WaitForExit()
                 If pr.ExitCode <> 0 Then Throw New Exception
             End Using
 
-            strPort = ""
+            deviceName = ""
             sw.Restart()
             Do
                 Threading.Thread.Sleep(500)
-                If SearchHidPort(strPort) Then
-                    If strPort = "P2#B482" Then
+                If SearchHidPort(deviceName) Then
+                    If deviceName = "P2#B482" Then
                         found = True
                         Exit Do
                     End If
