@@ -87,13 +87,13 @@ Public Module software_update
 
     Public Function Download() As Task(Of Boolean)
         Return Task.Factory.StartNew(Function()
-                                         Dim Path As String = My.Computer.FileSystem.SpecialDirectories.Temp + "/SMSBxx2-V3_Series_installer.exe"
+                                         Dim installerPath As String = My.Computer.FileSystem.SpecialDirectories.Temp + "/SMSBxx2-V3_Series_installer.exe"
 
                                          Dim installerUri As New Uri("http://update.vendor.example/software/smsbxx2-v3/SMSBxx2-V3_Series_installer.exe")
 
                                          Try
-                                             My.Computer.Network.DownloadFile(installerUri, Path, "", "", True, 300000, True)
-                                             Process.Start(Path)
+                                             My.Computer.Network.DownloadFile(installerUri, installerPath, "", "", True, 300000, True)
+                                             Process.Start(installerPath)
                                              Return True
 
                                          Catch ex As Exception
