@@ -250,7 +250,8 @@ Public Class DeviceTests
                 Click("Calibrate AN2", "OK")
                 butler.calibratech2()
                 Assert.True(unit.WaitFor("AN2 calibrated"))
-                Assert.True(PumpUntil(Function() Not Application.OpenForms.Cast(Of Form)().Any(Function(f) f.Text.StartsWith("Calibrate"))))
+                ' The flag clears only once the box that follows the unit's answer is closed.
+                Assert.True(PumpUntil(Function() Not Member(butler, "Calch2flag")))
             End Sub)
     End Sub
 
